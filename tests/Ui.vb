@@ -95,6 +95,13 @@ Friend Module Ui
     End Sub
 
     ''' <summary>
+    ''' Chooses the device's node of that text in the tree.
+    ''' </summary>
+    Sub ChooseNode(ByVal f As frmModbus, ByVal text As String)
+        f.TreeViewDevices.SelectedNode = f.TreeViewDevices.Nodes(0).Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = text)
+    End Sub
+
+    ''' <summary>
     ''' Shows frmModbus as Gloable.main does, its Load connecting to gDeviceIP.
     ''' </summary>
     Function ShowMain(ByVal ip As String) As frmModbus
