@@ -232,9 +232,9 @@ Partial Public Class frmModbus
         ' com goes in byte 12. The values 1, 2 and 3 used by btnUpLoad match the sections
         ' doWithUpload reads from reply byte 12.
         mstr(12) = com
+        RecOK = False
         '发送
         SendData(mstr, 0, 13)
-        RecOK = False
         Dim mtimer As TimeSpan
         Dim nowtimer As Date
         nowtimer = Now

@@ -49,19 +49,19 @@ Partial Public Class frmModbus
     Private Sub btnDownLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDownLoad.Click
         If ListViewRec.Items.Count > 0 Then
             System.Threading.Thread.Sleep(1000)
-            DownLoadRec()
             RecOK = False
+            DownLoadRec()
             If Wait("Download Data Fault..2") = False Then Exit Sub
         End If
         If ListViewSend.Items.Count > 0 Then
             System.Threading.Thread.Sleep(1000)
-            DownLoadSend()
             RecOK = False
+            DownLoadSend()
             If Wait("Download Data Fault..3") = False Then Exit Sub
         End If
 
-        DownLoadCom()
         RecOK = False
+        DownLoadCom()
         If Wait("Download Data Fault..1") = False Then Exit Sub
 
         MsgBox("参数设置成功，请重新上电！Download data Success!")
