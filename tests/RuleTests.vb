@@ -1,0 +1,62 @@
+''' <summary>
+''' The rules the jobs rest on: reading .cfg keys, turning table text into the device's bytes and
+''' the device's records back into rows.
+''' </summary>
+Public Class RuleTests
+    Implements IDisposable
+
+    Private ReadOnly form As New frmModbus()
+
+    <Fact>
+    Public Sub ReadINIGivesEmptyForWhatIsMissing()
+        Dim name As String = Path.GetTempFileName()
+        File.WriteAllText(name, "[Setting]" & vbCrLf & "IP=10.0.0.1" & vbCrLf & "[Receive CAN]" & vbCrLf & "NUM=1" & vbCrLf)
+        Assert.Equal("10.0.0.1", ReadINI(name, "setting", "ip"))
+        Assert.Equal("", ReadINI(name & ".missing", "Setting", "IP"))
+        Assert.Equal("", ReadINI(name, "Trasmit CAN", "NUM"))
+        Assert.Equal("", ReadINI(name, "Setting", "GateWay"))
+        File.Delete(name)
+    End Sub
+
+    <Fact>
+    Public Sub GetMapValueRejectsWhatItChecks()
+        Dim buf(400) As Byte
+        Dim line As String = "12A,0,0,1F,8"
+        Assert.Equal(0, form.GetMapValue(String.Join(vbLf, Enumerable.Repeat(line, 33)), buf, 0))
+        Assert.Equal(0, form.GetMapValue("1,0,0,0", buf, 0))
+        Assert.Equal(0, form.GetMapValue("12A,0,0,1F,8,9", buf, 0))
+        Assert.Equal(0, form.GetMapValue(line & vbCrLf, buf, 0))
+
+        ' CRLF line ends: 1 count byte and two 8-byte records.
+        Assert.Equal(17, form.GetMapValue(line & vbCrLf & "1F2022,1,2,20,4", buf, 3))
+        Assert.Equal(New Byte() {2, &H2A, 1, 0, 0, 0, 0, &H1F, 8, &H22, &H20, &H1F, 0, 1, 2, &H20, 4}, buf.Skip(3).Take(17))
+    End Sub
+
+    <Fact>
+    Public Sub GetMapValue2RejectsWhatItChecks()
+        Dim buf(400) As Byte
+        Assert.Equal(0, form.GetMapValue2("1F2022,1,1,FF,2,3,10", buf, 0))
+        Assert.Equal(0, form.GetMapValue2("1,1,1,1A5,2,3", buf, 0))
+        Assert.Equal(0, form.GetMapValue2("1,0,0,100", buf, 0))
+        Assert.Equal(0, form.GetMapValue2("1F2022,1,1,1A5,2,3,10" & vbLf, buf, 0))
+    End Sub
+
+    <Fact>
+    Public Sub MapValueToRecAndSendReadRecordsIntoRows()
+        Dim buf As Byte() = {9, 9, &H2A, 1, 0, 0, 1, 0, &H1F, 8, &H2B, 1, 0, &H80, 0, 1, 2, 3}
+        form.MapValueToRec(2, buf, 2)
+        Assert.Equal({"1,0000012A,1,0,1F,8", "2,8000012B,0,1,02,3"},
+                     form.ListViewRec.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text))))
+
+        Dim send As Byte() = {0, &H22, &H20, &H1F, 0, 1, 1, &HA5, 2, 3, &H10, &H27, 1, 0, 0, 0, 0, 0, 0, 0, 0, 1, 0}
+        form.MapValueToSend(2, send, 1)
+        Assert.Equal({"001F2022,1,1,1A5,2,3,10000", "00000001,0,0,100,0,0,1"},
+                     form.ListViewSend.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Skip(1).Select(Function(s) s.Text))))
+        form.MapValueToSend(0, send, 1)
+        Assert.Equal(0, form.ListViewSend.Items.Count)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        form.Dispose()
+    End Sub
+End Class
