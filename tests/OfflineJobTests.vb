@@ -36,10 +36,6 @@ Public Class OfflineJobTests
         f.btnOpen.PerformClick()
     End Sub
 
-    Private Shared Function Rows(ByVal list As ListView) As String()
-        Return list.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Skip(1).Select(Function(s) s.Text))).ToArray()
-    End Function
-
     <Fact>
     Public Sub ChoosingANodeShowsItsListAndEditor()
         Dim lists As Control() = {form.ListViewComm, form.ListViewRec, form.ListViewSend}

@@ -45,13 +45,11 @@ Public Class RuleTests
     Public Sub MapValueToRecAndSendReadRecordsIntoRows()
         Dim buf As Byte() = {9, 9, &H2A, 1, 0, 0, 1, 0, &H1F, 8, &H2B, 1, 0, &H80, 0, 1, 2, 3}
         form.MapValueToRec(2, buf, 2)
-        Assert.Equal({"1,0000012A,1,0,1F,8", "2,8000012B,0,1,02,3"},
-                     form.ListViewRec.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text))))
+        Assert.Equal({"0000012A,1,0,1F,8", "8000012B,0,1,02,3"}, Rows(form.ListViewRec))
 
         Dim send As Byte() = {0, &H22, &H20, &H1F, 0, 1, 1, &HA5, 2, 3, &H10, &H27, 1, 0, 0, 0, 0, 0, 0, 0, 0, 1, 0}
         form.MapValueToSend(2, send, 1)
-        Assert.Equal({"001F2022,1,1,1A5,2,3,10000", "00000001,0,0,100,0,0,1"},
-                     form.ListViewSend.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Skip(1).Select(Function(s) s.Text))))
+        Assert.Equal({"001F2022,1,1,1A5,2,3,10000", "00000001,0,0,100,0,0,1"}, Rows(form.ListViewSend))
         form.MapValueToSend(0, send, 1)
         Assert.Equal(0, form.ListViewSend.Items.Count)
     End Sub

@@ -95,6 +95,13 @@ Friend Module Ui
     End Sub
 
     ''' <summary>
+    ''' The rows of a list as text, the fields after the row number joined by commas.
+    ''' </summary>
+    Function Rows(ByVal list As ListView) As String()
+        Return list.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Skip(1).Select(Function(s) s.Text))).ToArray()
+    End Function
+
+    ''' <summary>
     ''' Chooses the device's node of that text in the tree.
     ''' </summary>
     Sub ChooseNode(ByVal f As frmModbus, ByVal text As String)
