@@ -35,6 +35,7 @@ Public Class RuleTests
     <Fact>
     Public Sub GetMapValue2RejectsWhatItChecks()
         Dim buf(400) As Byte
+        Assert.Equal(0, form.GetMapValue2(String.Join(vbLf, Enumerable.Repeat("1F2022,1,1,1A5,2,1,10", 33)), buf, 0))
         Assert.Equal(0, form.GetMapValue2("1F2022,1,1,FF,2,3,10", buf, 0))
         Assert.Equal(0, form.GetMapValue2("1,1,1,1A5,2,3", buf, 0))
         Assert.Equal(0, form.GetMapValue2("1,0,0,100", buf, 0))
