@@ -175,10 +175,10 @@ Public Module EtherCanDevice
                     Select Case cmd
                         Case 1
                             reply.Add(0)
-                            For Each rec As Object() In {New Object() {3, IP}, New Object() {4, Mask}, New Object() {5, GateWay}, New Object() {6, BitConverter.GetBytes(CanBaud)}}
-                                reply.Add(5)
-                                reply.Add(CByte(rec(0)))
-                                reply.AddRange(CType(rec(1), Byte()))
+                            Dim values As Byte()() = {IP, Mask, GateWay, BitConverter.GetBytes(CanBaud)}
+                            For t As Integer = 0 To 3
+                                reply.AddRange({5, CByte(t + 3)})
+                                reply.AddRange(values(t))
                             Next
                         Case 2, 3
                             Dim table As List(Of Byte()) = If(cmd = 2, ReceiveTable, TransmitTable)
