@@ -70,7 +70,9 @@ Public Class ModbusTcp
     ''' </summary>
     Public Function StartUSR() As Boolean
         runThread = New System.Threading.Thread(AddressOf Run_Thread)
+        runThread.IsBackground = True
         runThread.Start()
+        Return True
     End Function
     Private Sub Run_Thread()
         While (True)
@@ -269,9 +271,9 @@ Public Class ModbusTcp
                     If i < UBound(ss) Then
                         Dim s3() As String
                         s3 = Split(ss(i + 1), ",")
-                        ' If the next entry's address is one higher, it joins the run. value holds
-                        ' at most 51 entries.
-                        If Val(s3(0)) = Val(s2(0)) + 1 Then
+                        ' If the next entry's address is one higher, it joins the run, unless the
+                        ' run already holds the 51 entries that value has room for.
+                        If Val(s3(0)) = Val(s2(0)) + 1 And valueLen < 50 Then
                             valueLen = valueLen + 1
                             value(valueLen) = Val(s3(1))
                         Else
