@@ -18,10 +18,10 @@ Partial Public Class frmModbus
         Dim ipad As IPAddress
         Dim ipep As IPEndPoint
 
-        ipad = IPAddress.Parse(mIPAddress)
-        ipep = New IPEndPoint(ipad, mPort)
-
         Try
+            ipad = IPAddress.Parse(mIPAddress)
+            ipep = New IPEndPoint(ipad, mPort)
+
             mTcp = New TcpClient(mIPAddress, mPort)
             Dim mStart As DateTime = Now
             ' Polls Connected for up to 1000 ms, pumping UI messages so the form stays responsive

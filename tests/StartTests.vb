@@ -51,12 +51,21 @@ Public Class StartTests
         ' No device listening: the form opens unconnected after the message.
         Choose(0, "127.0.0.1")
         Dim nodes As Integer = -1
-        answers.Opened = Sub(f)
-                             nodes = f.TreeViewDevices.Nodes.Count
-                             f.Close()
-                         End Sub
+        Dim countNodes As Action(Of frmModbus) = Sub(f)
+                                                     nodes = f.TreeViewDevices.Nodes.Count
+                                                     f.Close()
+                                                 End Sub
+        answers.Opened = countNodes
         Gloable.main()
         Assert.Equal({"Please select device!", "Device Connect Fault"}, answers.Messages)
+        Assert.Equal(0, nodes)
+
+        ' A mistyped address: the same.
+        Choose(0, "127.0.0.l")
+        nodes = -1
+        answers.Opened = countNodes
+        Gloable.main()
+        Assert.Equal({"Please select device!", "Device Connect Fault", "Device Connect Fault"}, answers.Messages)
         Assert.Equal(0, nodes)
     End Sub
 
