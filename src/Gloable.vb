@@ -71,7 +71,7 @@ Module Gloable
                     Return ""
                 End If
                 rStr = pItem(i).ToUpper()
-                If rStr.StartsWith(mContent) = True Then
+                If rStr.StartsWith(mContent & "=") = True Then
                     Return pItem(i).Substring(mContent.Length + 1)
                 End If
             Next i

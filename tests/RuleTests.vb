@@ -10,7 +10,7 @@ Public Class RuleTests
     <Fact>
     Public Sub ReadINIGivesEmptyForWhatIsMissing()
         Dim name As String = Path.GetTempFileName()
-        File.WriteAllText(name, "[Setting]" & vbCrLf & "IP=10.0.0.1" & vbCrLf & "[Receive CAN]" & vbCrLf & "NUM=1" & vbCrLf)
+        File.WriteAllText(name, "[Setting]" & vbCrLf & "IP2=10.0.0.2" & vbCrLf & "IP=10.0.0.1" & vbCrLf & "[Receive CAN]" & vbCrLf & "NUM=1" & vbCrLf)
         Assert.Equal("10.0.0.1", ReadINI(name, "setting", "ip"))
         Assert.Equal("", ReadINI(name & ".missing", "Setting", "IP"))
         Assert.Equal("", ReadINI(name, "Trasmit CAN", "NUM"))
