@@ -525,12 +525,11 @@ Partial Public Class frmModbus
         OpenFileDialog1.RestoreDirectory = True
         OpenFileDialog1.FileName = ""
         Dim i As Int32
-        Dim mLen As Int16
-        Dim mLen_1 As Int16
+        Dim mLen As Int32
+        Dim mLen_1 As Int32
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Dim mFile As String = OpenFileDialog1.FileName
             Dim mStream As FileStream = File.OpenRead(mFile)
-            ' mLen is Int16, so a file longer than 32767 bytes overflows here.
             mLen = mStream.Length
             mLen_1 = mStream.Read(mDataBuf, 0, mLen)
             mStream.Close()
