@@ -139,43 +139,49 @@ Partial Public Class frmModbus
         Dim sArr() As String
         Dim mstr As String
         Dim i, j, l As Integer
-        mstr = txtIP.Text
-        sArr = mstr.Split(".")
-        For i = 0 To 3
-            ' Needs four dot-separated parts, each from 0 to 255. Fewer parts or a larger value
-            ' throws here.
-            tdata(curpos + 3 + i) = Val(sArr(i))
-        Next
-        curpos = curpos + 6
-        'MASK
-        tdata(curpos + 1) = &H5
-        tdata(curpos + 2) = &H4
-        mstr = txtMask.Text
-        sArr = mstr.Split(".")
-        For j = 0 To 3
-            tdata(curpos + 3 + j) = Val(sArr(j))
-        Next
-        curpos = curpos + 6
-        'GateWay 网关
-        tdata(curpos + 1) = &H5
-        tdata(curpos + 2) = &H5
-        mstr = txtGateWay.Text
-        sArr = mstr.Split(".")
-        For i = 0 To 3
-            tdata(curpos + 3 + i) = Val(sArr(i))
-        Next
-        curpos = curpos + 6
-        'CAN的速度
-        tdata(curpos + 1) = &H5
-        tdata(curpos + 2) = &H6
-        Dim mbaud As ULong
-        mbaud = Val(txtCanBaud.Text)
-        For l = 0 To 3
-            ' Writes the rate low byte first. \ binds tighter than Mod, so each step is (mbaud \
-            ' 256^l) Mod 256. For 500000 (0007A120 hex) the bytes are 20 A1 07 00, the order GetIP
-            ' reads back.
-            tdata(curpos + 3 + l) = mbaud \ (256 ^ l) Mod 256
-        Next
+        Try
+            mstr = txtIP.Text
+            sArr = mstr.Split(".")
+            For i = 0 To 3
+                ' Needs four dot-separated parts, each from 0 to 255. Fewer parts or a larger value
+                ' throws here, and the Catch below reports a data error.
+                tdata(curpos + 3 + i) = Val(sArr(i))
+            Next
+            curpos = curpos + 6
+            'MASK
+            tdata(curpos + 1) = &H5
+            tdata(curpos + 2) = &H4
+            mstr = txtMask.Text
+            sArr = mstr.Split(".")
+            For j = 0 To 3
+                tdata(curpos + 3 + j) = Val(sArr(j))
+            Next
+            curpos = curpos + 6
+            'GateWay 网关
+            tdata(curpos + 1) = &H5
+            tdata(curpos + 2) = &H5
+            mstr = txtGateWay.Text
+            sArr = mstr.Split(".")
+            For i = 0 To 3
+                tdata(curpos + 3 + i) = Val(sArr(i))
+            Next
+            curpos = curpos + 6
+            'CAN的速度
+            tdata(curpos + 1) = &H5
+            tdata(curpos + 2) = &H6
+            Dim mbaud As ULong
+            ' The box holds the rate in hex, as GetIP shows it.
+            mbaud = HexToDec(txtCanBaud.Text)
+            For l = 0 To 3
+                ' Writes the rate low byte first. \ binds tighter than Mod, so each step is (mbaud \
+                ' 256^l) Mod 256. For 500000 (0007A120 hex) the bytes are 20 A1 07 00, the order GetIP
+                ' reads back.
+                tdata(curpos + 3 + l) = mbaud \ (256 ^ l) Mod 256
+            Next
+        Catch ex As Exception
+            MsgBox("读取数据错误!")
+            Exit Sub
+        End Try
         curpos = curpos + 6
 
         ' 13 header bytes, the Data(1) byte and four 6-byte records: 38 bytes.

@@ -97,48 +97,55 @@ Partial Public Class frmModbus
         sendOut(pos + 1) = &H5
         sendOut(pos + 2) = 3
         '取数据
-        Dim ipAddr As String = ListViewComm.Items(0).SubItems(1).Text
-        Dim myArray() As String = ipAddr.Split(".")
-        For i As Integer = 0 To 3
-            sendOut(pos + 3 + i) = Val(myArray(i))
-        Next
-        '准备下一个数据
-        pos = pos + 6
+        ' A value without four parts, a part above 255 or no settings rows throws in this Try;
+        ' then nothing is sent, as in DownLoadRec.
+        Try
+            Dim ipAddr As String = ListViewComm.Items(0).SubItems(1).Text
+            Dim myArray() As String = ipAddr.Split(".")
+            For i As Integer = 0 To 3
+                sendOut(pos + 3 + i) = Val(myArray(i))
+            Next
+            '准备下一个数据
+            pos = pos + 6
 
 
-        '设置包类型为0x05
-        sendOut(pos + 1) = &H5
-        sendOut(pos + 2) = 4
-        '取数据
-        ipAddr = ListViewComm.Items(1).SubItems(1).Text
-        myArray = ipAddr.Split(".")
-        For i As Integer = 0 To 3
-            sendOut(pos + 3 + i) = Val(myArray(i))
-        Next
-        '准备下一个数据
-        pos = pos + 6
+            '设置包类型为0x05
+            sendOut(pos + 1) = &H5
+            sendOut(pos + 2) = 4
+            '取数据
+            ipAddr = ListViewComm.Items(1).SubItems(1).Text
+            myArray = ipAddr.Split(".")
+            For i As Integer = 0 To 3
+                sendOut(pos + 3 + i) = Val(myArray(i))
+            Next
+            '准备下一个数据
+            pos = pos + 6
 
-        '设置包类型为0x05
-        sendOut(pos + 1) = &H5
-        sendOut(pos + 2) = 5
-        '取数据
-        ipAddr = ListViewComm.Items(2).SubItems(1).Text
-        myArray = ipAddr.Split(".")
-        For i As Integer = 0 To 3
-            sendOut(pos + 3 + i) = Val(myArray(i))
-        Next
-        '准备下一个数据
-        pos = pos + 6
+            '设置包类型为0x05
+            sendOut(pos + 1) = &H5
+            sendOut(pos + 2) = 5
+            '取数据
+            ipAddr = ListViewComm.Items(2).SubItems(1).Text
+            myArray = ipAddr.Split(".")
+            For i As Integer = 0 To 3
+                sendOut(pos + 3 + i) = Val(myArray(i))
+            Next
+            '准备下一个数据
+            pos = pos + 6
 
-        '设置包类型为0x05
-        sendOut(pos + 1) = &H5
-        sendOut(pos + 2) = 6
-        '取数据
-        Dim VarUnl As ULong = Val(ListViewComm.Items(3).SubItems(1).Text)
-        For i As Integer = 0 To 3
-            ' Low byte first. Example: 500000 = &H7A120 gives &H20, &HA1, &H07, &H00.
-            sendOut(pos + 3 + i) = VarUnl \ (256 ^ i) Mod 256
-        Next
+            '设置包类型为0x05
+            sendOut(pos + 1) = &H5
+            sendOut(pos + 2) = 6
+            '取数据
+            Dim VarUnl As ULong = Val(ListViewComm.Items(3).SubItems(1).Text)
+            For i As Integer = 0 To 3
+                ' Low byte first. Example: 500000 = &H7A120 gives &H20, &HA1, &H07, &H00.
+                sendOut(pos + 3 + i) = VarUnl \ (256 ^ i) Mod 256
+            Next
+        Catch ex As Exception
+            MsgBox("读取数据错误Com!")
+            Exit Sub
+        End Try
 
         pos = pos + 6
 
