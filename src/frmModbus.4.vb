@@ -201,6 +201,9 @@ Partial Public Class frmModbus
     Private Sub ListViewComm_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ListViewComm.MouseClick
         Dim x_box As ListView.SelectedListViewItemCollection = ListViewComm.SelectedItems
         Dim x_item As ListViewItem
+        ' With several rows selected the editors are left as they are: filling them would write
+        ' one row's values into every selected row through the change handlers.
+        If x_box.Count > 1 Then Exit Sub
         For Each x_item In x_box
             labComName.Text = x_item.SubItems.Item(0).Text
             txtComEdit.Text = x_item.SubItems.Item(1).Text
@@ -456,6 +459,7 @@ Partial Public Class frmModbus
     Private Sub ListViewSend_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ListViewSend.MouseClick
         Dim x_box As ListView.SelectedListViewItemCollection = ListViewSend.SelectedItems
         Dim x_item As ListViewItem
+        If x_box.Count > 1 Then Exit Sub
         For Each x_item In x_box
             labSendGroup.Text = x_item.SubItems.Item(0).Text
             txtSendID.Text = x_item.SubItems.Item(1).Text
@@ -479,6 +483,7 @@ Partial Public Class frmModbus
     Private Sub ListViewRec_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ListViewRec.MouseClick
         Dim x_box As ListView.SelectedListViewItemCollection = ListViewRec.SelectedItems
         Dim x_item As ListViewItem
+        If x_box.Count > 1 Then Exit Sub
         For Each x_item In x_box
             labRecGroup.Text = x_item.SubItems.Item(0).Text
             txtRecID.Text = x_item.SubItems.Item(1).Text

@@ -73,6 +73,11 @@ Public Class OfflineJobTests
         form.cmbSendTrace.SelectedIndex = 0
         Assert.Equal("1F2022,1,1,1A5,8,0,10000", Rows(form.ListViewSend)(0))
         Assert.Equal(Color.Red, form.ListViewSend.Items(0).BackColor)
+
+        ' Clicking with two rows selected changes neither row.
+        form.btnSendAdd.PerformClick()
+        ClickRow(form.ListViewSend, 0, 1)
+        Assert.Equal({"1F2022,1,1,1A5,8,0,10000", "0,0,0,100,0,0,0"}, Rows(form.ListViewSend))
     End Sub
 
     <Fact>

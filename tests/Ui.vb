@@ -86,11 +86,13 @@ Friend Module Ui
     End Function
 
     ''' <summary>
-    ''' Selects the row and clicks it, as the mouse does.
+    ''' Selects the rows and clicks, as the mouse does (with Ctrl for more than one row).
     ''' </summary>
-    Sub ClickRow(ByVal list As ListView, ByVal row As Integer)
+    Sub ClickRow(ByVal list As ListView, ByVal ParamArray rows As Integer())
         list.SelectedItems.Clear()
-        list.Items(row).Selected = True
+        For Each row As Integer In rows
+            list.Items(row).Selected = True
+        Next
         GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(list, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
     End Sub
 
