@@ -357,6 +357,8 @@ Partial Public Class frmModbus
     Private Sub btnSaveAs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveAs.Click
         Dim mStr As String = ""
 
+        ' Before UpLoad or Open there are no settings rows; the file then gets them empty.
+        If ListViewComm.Items.Count = 0 Then newListViewComm()
         mStr = "[Setting]" + vbCrLf
         mStr = mStr & "IP=" + ListViewComm.Items(0).SubItems(1).Text + vbCrLf
         mStr = mStr & "Subnet Mask=" + ListViewComm.Items(1).SubItems(1).Text + vbCrLf

@@ -131,6 +131,18 @@ Public Class OfflineJobTests
         Assert.Equal(Rows(form.ListViewSend), Rows(again.ListViewSend))
     End Sub
 
+    <Fact>
+    Public Sub SaveAsBeforeUpLoadOrOpenSavesEmptySettings()
+        Dim fresh As frmModbus = ShowMain("127.0.0.1")
+        Dim saved As String = NewFile(Nothing)
+        answers.Files.Enqueue(saved)
+
+        fresh.btnSaveAs.PerformClick()
+
+        Assert.Equal({"Device Connect Fault", "Save As Success!"}, answers.Messages)
+        Assert.StartsWith("[Setting]" & vbCrLf & "IP= " & vbCrLf & "Subnet Mask= " & vbCrLf, File.ReadAllText(saved))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         answers.Dispose()
         For Each name As String In files
