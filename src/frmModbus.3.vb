@@ -321,8 +321,8 @@ Partial Public Class frmModbus
 
     ''' <summary>
     ''' Turns mLen eight-byte records, starting at start, into one text line each. The ID comes
-    ''' first in hex, highest byte first, with zero upper bytes left out, followed by four bytes in
-    ''' decimal. Bytes 2A 01 00 00 05 0A 08 00 give "012A, 5, 10, 8, 0".
+    ''' first in hex, highest byte first, with leading zero bytes left out, followed by four bytes
+    ''' in decimal. Bytes 2A 01 00 00 05 0A 08 00 give "012A, 5, 10, 8, 0".
     ''' </summary>
     Public Function MapValueToStr(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Short) As String
         Dim mStart As Integer
@@ -341,11 +341,11 @@ Partial Public Class frmModbus
                 retStr = retStr & curStr
             End If
             curStr = myHex(rbuf(mStart + 2))
-            If curStr <> "00" Then
+            If curStr <> "00" Or rbuf(mStart + 3) <> 0 Then
                 retStr = retStr & curStr
             End If
             curStr = myHex(rbuf(mStart + 1))
-            If curStr <> "00" Then
+            If curStr <> "00" Or rbuf(mStart + 3) <> 0 Or rbuf(mStart + 2) <> 0 Then
                 retStr = retStr & curStr
             End If
             ' The lowest ID byte is always written, so an ID of 0 shows as "00".
@@ -520,7 +520,7 @@ Partial Public Class frmModbus
 
         Dim tmpNum As UInt32
         '把回车做分隔符
-        rwTmp = strTemp.Split(vbLf)
+        rwTmp = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         num = rwTmp.Length
         ' At most 32 lines. The count goes in the byte at start and the records follow from start
         ' + 1, 8 bytes each, so 32 lines need 257 bytes.
@@ -534,8 +534,9 @@ Partial Public Class frmModbus
             Dim mii As Integer
             For mii = 0 To rwTmp.Length - 1
                 ' Files are split on LF only, so the CR left by CRLF line ends is cut here. An
-                ' empty line, including the one after a final line break, makes Substring get -1
-                ' and throw, and the Catch returns 0. The text must not end with a newline.
+                ' empty line makes Substring get -1 and throw, and the Catch returns 0. Line
+                ' breaks at the end of the text are trimmed before the split, so a final line
+                ' break adds no empty line.
                 If rwTmp(mii).Substring(rwTmp(mii).Length - 1) = vbCr Then
                     rwTmp(mii) = rwTmp(mii).Substring(0, rwTmp(mii).Length - 1)
                 End If
@@ -658,7 +659,7 @@ Partial Public Class frmModbus
 
         Dim tmpNum As UInt32
         '把回车做分隔符
-        rwTmp = strTemp.Split(vbLf)
+        rwTmp = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         num = rwTmp.Length
         If rwTmp.Length > 32 Then '超过设定的数
             GetMapValue2 = 0

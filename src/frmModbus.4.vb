@@ -11,18 +11,18 @@ Partial Public Class frmModbus
         Dim i As Integer = start
         Dim strs As String = ""
         For j As Integer = 0 To mLen - 1
-            ' Any of the three upper ID bytes is left out when myHex gives "00", even between
-            ' nonzero bytes. The lowest byte is always written.
+            ' The upper ID bytes are left out while myHex gives "00" from the top; a zero byte
+            ' below a nonzero one is kept. The lowest byte is always written.
             strs = myHex(rbuf(i + 3))
             If strs <> "00" Then
                 mstrings = mstrings + strs
             End If
             strs = myHex(rbuf(i + 2))
-            If strs <> "00" Then
+            If strs <> "00" Or rbuf(i + 3) <> 0 Then
                 mstrings = mstrings + strs
             End If
             strs = myHex(rbuf(i + 1))
-            If strs <> "00" Then
+            If strs <> "00" Or rbuf(i + 3) <> 0 Or rbuf(i + 2) <> 0 Then
                 mstrings = mstrings + strs
             End If
             mstrings = mstrings + myHex(rbuf(i)) + ","

@@ -25,7 +25,8 @@ Public Class RuleTests
         Assert.Equal(0, form.GetMapValue(String.Join(vbLf, Enumerable.Repeat(line, 33)), buf, 0))
         Assert.Equal(0, form.GetMapValue("1,0,0,0", buf, 0))
         Assert.Equal(0, form.GetMapValue("12A,0,0,1F,8,9", buf, 0))
-        Assert.Equal(0, form.GetMapValue(line & vbCrLf, buf, 0))
+        ' A final line break, as text files have, ends the last line and adds none.
+        Assert.Equal(9, form.GetMapValue(line & vbCrLf, buf, 0))
 
         ' CRLF line ends: 1 count byte and two 8-byte records.
         Assert.Equal(17, form.GetMapValue(line & vbCrLf & "1F2022,1,2,20,4", buf, 3))
@@ -39,7 +40,13 @@ Public Class RuleTests
         Assert.Equal(0, form.GetMapValue2("1F2022,1,1,FF,2,3,10", buf, 0))
         Assert.Equal(0, form.GetMapValue2("1,1,1,1A5,2,3", buf, 0))
         Assert.Equal(0, form.GetMapValue2("1,0,0,100", buf, 0))
-        Assert.Equal(0, form.GetMapValue2("1F2022,1,1,1A5,2,3,10" & vbLf, buf, 0))
+        Assert.Equal(12, form.GetMapValue2("1F2022,1,1,1A5,2,3,10" & vbLf, buf, 0))
+    End Sub
+
+    <Fact>
+    Public Sub MapValueToStrLeavesOutOnlyTheIDsLeadingZeroBytes()
+        Dim buf As Byte() = {&HA, &H20, 0, &H10, 5, 10, 8, 0, &H2A, 1, 0, 0, 1, 2, 3, 4}
+        Assert.Equal("1000200A, 5, 10, 8, 0" & vbCrLf & "012A, 1, 2, 3, 4", form.MapValueToStr(2, buf, 0))
     End Sub
 
     <Fact>
