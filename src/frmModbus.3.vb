@@ -9,14 +9,15 @@ Partial Public Class frmModbus
         '命令头
         tdata(0) = Asc("C") : tdata(1) = Asc("O") : tdata(2) = Asc("N") : tdata(3) = Asc("F") : tdata(4) = Asc("I") : tdata(5) = Asc("G") : tdata(6) = Asc("_") : tdata(7) = Asc("G") : tdata(8) = Asc("E") : tdata(9) = Asc("T") : tdata(10) = 0 : tdata(11) = 0
         tdata(12) = &H1
+        RecOK = False
         SendData(tdata, 0, 13)
 
         Dim t As DateTime
         t = Now
 
         While 1 = 1
-            ' Polls every 9 ms. After 4000 ms without RecOK the socket is closed, and the parsing
-            ' below still runs on whatever readBuffer holds.
+            ' Polls every 9 ms. After 4000 ms without RecOK the socket is closed and nothing is
+            ' parsed.
             System.Threading.Thread.Sleep(9)
 
             Dim ss As TimeSpan
@@ -28,7 +29,7 @@ Partial Public Class frmModbus
 
             If ss.TotalMilliseconds > 4000 Then
                 mTcp.Client.Close()
-                Exit While
+                Exit Sub
             End If
         End While
 
@@ -211,7 +212,7 @@ Partial Public Class frmModbus
 
     Private Sub btnSetSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetSend.Click
 
-        Dim tdata(340) As Byte
+        Dim tdata(372) As Byte
         '命令头
         tdata(0) = Asc("C") : tdata(1) = Asc("O") : tdata(2) = Asc("N") : tdata(3) = Asc("F") : tdata(4) = Asc("I") : tdata(5) = Asc("G") : tdata(6) = Asc("_") : tdata(7) = Asc("S") : tdata(8) = Asc("E") : tdata(9) = Asc("T") : tdata(10) = 0 : tdata(11) = 0
         tdata(12) = &H3 '下载MAP 格式 CONFIG_MAP 0x02 RETURN(0/1)
@@ -235,6 +236,7 @@ Partial Public Class frmModbus
         '命令头
         tdata(0) = Asc("C") : tdata(1) = Asc("O") : tdata(2) = Asc("N") : tdata(3) = Asc("F") : tdata(4) = Asc("I") : tdata(5) = Asc("G") : tdata(6) = Asc("_") : tdata(7) = Asc("G") : tdata(8) = Asc("E") : tdata(9) = Asc("T") : tdata(10) = 0 : tdata(11) = 0
         tdata(12) = &H2
+        RecOK = False
         SendData(tdata, 0, 13)
 
         Dim t As DateTime
@@ -253,7 +255,7 @@ Partial Public Class frmModbus
 
             If ss.TotalMilliseconds > 4000 Then
                 mTcp.Client.Close()
-                Exit While
+                Exit Sub
             End If
         End While
 
@@ -375,6 +377,7 @@ Partial Public Class frmModbus
         '命令头
         tdata(0) = Asc("C") : tdata(1) = Asc("O") : tdata(2) = Asc("N") : tdata(3) = Asc("F") : tdata(4) = Asc("I") : tdata(5) = Asc("G") : tdata(6) = Asc("_") : tdata(7) = Asc("G") : tdata(8) = Asc("E") : tdata(9) = Asc("T") : tdata(10) = 0 : tdata(11) = 0
         tdata(12) = &H3
+        RecOK = False
         SendData(tdata, 0, 13)
 
         Dim t As DateTime
@@ -392,7 +395,7 @@ Partial Public Class frmModbus
 
             If ss.TotalMilliseconds > 4000 Then
                 mTcp.Client.Close()
-                Exit While
+                Exit Sub
             End If
         End While
 
