@@ -137,10 +137,10 @@ Partial Public Class frmModbus
             sendOut(pos + 1) = &H5
             sendOut(pos + 2) = 6
             '取数据
-            Dim VarUnl As ULong = Val(ListViewComm.Items(3).SubItems(1).Text)
+            Dim mBaud As ULong = Val(ListViewComm.Items(3).SubItems(1).Text)
             For i As Integer = 0 To 3
                 ' Low byte first. Example: 500000 = &H7A120 gives &H20, &HA1, &H07, &H00.
-                sendOut(pos + 3 + i) = VarUnl \ (256 ^ i) Mod 256
+                sendOut(pos + 3 + i) = mBaud \ (256 ^ i) Mod 256
             Next
         Catch ex As Exception
             MsgBox("读取数据错误Com!")
@@ -174,7 +174,7 @@ Partial Public Class frmModbus
 
     ''' <summary>
     ''' File form is "NUM=n" followed by one line per row keyed from 0, such as "0=0,0,0,0,0".
-    ''' btnOpen_Click_1 reads these keys back.
+    ''' btnOpen_Click reads these keys back.
     ''' </summary>
     Function listRecToStr_S() As String
         Dim mStr As String
@@ -351,7 +351,7 @@ Partial Public Class frmModbus
     End Sub
 
     ''' <summary>
-    ''' btnOpen_Click_1 and ReadINI look up these exact section and key names, including the
+    ''' btnOpen_Click and ReadINI look up these exact section and key names, including the
     ''' spelling "Trasmit CAN". Renaming one here stops saved files from loading.
     ''' </summary>
     Private Sub btnSaveAs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveAs.Click
@@ -385,7 +385,7 @@ Partial Public Class frmModbus
         End If
     End Sub
 
-    Private Sub btnOpen_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
+    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.cfg)|*.cfg"
         OpenFileDialog1.FilterIndex = 2
@@ -535,12 +535,11 @@ Partial Public Class frmModbus
         OpenFileDialog1.FileName = ""
         Dim i As Int32
         Dim mLen As Int32
-        Dim mLen_1 As Int32
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Dim mFile As String = OpenFileDialog1.FileName
             Dim mStream As FileStream = File.OpenRead(mFile)
             mLen = mStream.Length
-            mLen_1 = mStream.Read(mDataBuf, 0, mLen)
+            mStream.Read(mDataBuf, 0, mLen)
             mStream.Close()
         Else
             Return False

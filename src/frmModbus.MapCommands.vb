@@ -110,7 +110,7 @@ Partial Public Class frmModbus
         End If
     End Sub
 
-    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmModbus_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         PanelFirst.Dock = DockStyle.Fill
         mTcp = New System.Net.Sockets.TcpClient()
 
@@ -461,7 +461,7 @@ Partial Public Class frmModbus
         End If
     End Sub
 
-    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
+    Private Sub btnOpen1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.*)|*.*"
         OpenFileDialog1.FilterIndex = 2

@@ -73,24 +73,24 @@ Partial Public Class frmModbus
     ''' the reply. A timeout also returns 0, so a caller cannot tell a timeout from a reply of 0.
     ''' </summary>
     Public Function getMode() As Byte
-        Dim mstr(100) As Byte
-        mstr(0) = &H10
-        mstr(1) = &H0
-        mstr(2) = 0
-        mstr(3) = &H8
-        mstr(4) = &H0
-        mstr(5) = &H14
-        mstr(6) = &H0
-        mstr(7) = &H0
-        mstr(8) = &H0
-        mstr(9) = &H0
-        mstr(10) = &H0
-        mstr(11) = &H0
-        mstr(12) = &H0
+        Dim sendOut(100) As Byte
+        sendOut(0) = &H10
+        sendOut(1) = &H0
+        sendOut(2) = 0
+        sendOut(3) = &H8
+        sendOut(4) = &H0
+        sendOut(5) = &H14
+        sendOut(6) = &H0
+        sendOut(7) = &H0
+        sendOut(8) = &H0
+        sendOut(9) = &H0
+        sendOut(10) = &H0
+        sendOut(11) = &H0
+        sendOut(12) = &H0
 
         RecOK = False
         '发送
-        SendData(mstr, 0, 13)
+        SendData(sendOut, 0, 13)
         Dim mtimer As TimeSpan
         Dim nowtimer As Date
         nowtimer = Now
@@ -131,7 +131,7 @@ Partial Public Class frmModbus
             MsgBox("Device Connect Fault")
         End If
     End Sub
-    Private Sub btnConnect_Click_1(ByVal sender As System.Object, _
+    Private Sub btnConnect_Click(ByVal sender As System.Object, _
              ByVal e As System.EventArgs) Handles btnConnect.Click
         ' The nodes are cleared first so only one node has key "1", which ConnectDevice looks up.
         TreeViewDevices.Nodes.Clear()
@@ -194,7 +194,7 @@ Partial Public Class frmModbus
         End Select
     End Sub
 
-    Private Sub Panel13_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
+    Private Sub panelComm_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
 
     End Sub
 
@@ -219,25 +219,25 @@ Partial Public Class frmModbus
     ''' False.
     ''' </summary>
     Public Function SendUploadComm(ByVal com As Byte) As Boolean
-        Dim mstr(100) As Byte
-        mstr(0) = &H43
-        mstr(1) = &H4F
-        mstr(2) = &H4E
-        mstr(3) = &H46
-        mstr(4) = &H49
-        mstr(5) = &H47
-        mstr(6) = &H5F
-        mstr(7) = &H47
-        mstr(8) = &H45
-        mstr(9) = &H54
-        mstr(10) = &H0
-        mstr(11) = &H0
+        Dim sendOut(100) As Byte
+        sendOut(0) = &H43
+        sendOut(1) = &H4F
+        sendOut(2) = &H4E
+        sendOut(3) = &H46
+        sendOut(4) = &H49
+        sendOut(5) = &H47
+        sendOut(6) = &H5F
+        sendOut(7) = &H47
+        sendOut(8) = &H45
+        sendOut(9) = &H54
+        sendOut(10) = &H0
+        sendOut(11) = &H0
         ' com goes in byte 12. The values 1, 2 and 3 used by btnUpLoad match the sections
         ' doWithUpload reads from reply byte 12.
-        mstr(12) = com
+        sendOut(12) = com
         RecOK = False
         '发送
-        SendData(mstr, 0, 13)
+        SendData(sendOut, 0, 13)
         Dim mtimer As TimeSpan
         Dim nowtimer As Date
         nowtimer = Now
