@@ -1017,7 +1017,7 @@ Partial Class frmModbus
         'TimerConnect
         '
         Me.TimerConnect.Enabled = True
-        Me.TimerConnect.Interval = READ_BUFFER_SIZE
+        Me.TimerConnect.Interval = 1000
         '
         'PanelModbus
         '

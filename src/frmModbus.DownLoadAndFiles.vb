@@ -8,11 +8,6 @@ Imports System.Threading
 Partial Public Class frmModbus
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Also serves as a delay. READ_BUFFER_SIZE \ 1000 is the 1 ms poll in getSN and downApp, and
-    ''' Sleep(READ_BUFFER_SIZE) is the one-second pause before the firmware end frame, so changing
-    ''' the size changes those timings.
-    ''' </summary>
     Private Const READ_BUFFER_SIZE As Integer = 1000 '读取数据缓冲区的大小
     Public Structure CONF
         Public IP() As Byte
@@ -486,7 +481,7 @@ Partial Public Class frmModbus
         fTime = Now
 
         Do
-            System.Threading.Thread.Sleep(READ_BUFFER_SIZE \ 1000)
+            System.Threading.Thread.Sleep(1)
             Application.DoEvents()
             Dim Second As TimeSpan
             Second = Now - fTime
@@ -625,7 +620,7 @@ Partial Public Class frmModbus
             ProgressBar1.Value = i * 100 / (mLen \ PageLen)
             labProcess.Text = ProgressBar1.Value.ToString() + "%"
         Next
-        System.Threading.Thread.Sleep(READ_BUFFER_SIZE)
+        System.Threading.Thread.Sleep(1000)
         Application.DoEvents()
         myFile(0) = 10
         myFile(1) = 3
@@ -645,7 +640,7 @@ Partial Public Class frmModbus
         fTime = Now
 
         Do
-            System.Threading.Thread.Sleep(READ_BUFFER_SIZE \ 1000)
+            System.Threading.Thread.Sleep(1)
             Application.DoEvents()
             Dim Second As TimeSpan
             Second = Now - fTime
