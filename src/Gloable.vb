@@ -48,10 +48,10 @@ Module Gloable
         Dim pItem() As String
         Dim tt As Integer
         Dim trimChr(3) As Char
-        trimChr(0) = CType(" ", Char)
-        trimChr(1) = CType(Microsoft.VisualBasic.vbLf, Char)
-        trimChr(2) = CType(Microsoft.VisualBasic.vbCr, Char)
-        trimChr(3) = CType(Microsoft.VisualBasic.vbTab, Char)
+        trimChr(0) = " "c
+        trimChr(1) = ControlChars.Lf
+        trimChr(2) = ControlChars.Cr
+        trimChr(3) = ControlChars.Tab
 
         pTempStr = rStr
 
@@ -63,7 +63,7 @@ Module Gloable
         tt = rStr.IndexOf("[" & mItem & "]")
         If tt >= 0 Then
             tempStr = pTempStr.Substring(tt)
-            pItem = tempStr.Split(CType(Microsoft.VisualBasic.vbLf, Char))
+            pItem = tempStr.Split(ControlChars.Lf)
             ' Index 0 is the section header line itself.
             For i = 1 To UBound(pItem)
                 pItem(i) = pItem(i).Trim(trimChr)
@@ -209,7 +209,6 @@ Module Gloable
     ''' </summary>
     Public Function HexToDec(ByVal value As String) As Integer
         Dim ret As Integer = 0
-        Dim n As Integer
         Dim v As Integer
         value = value.ToUpper()
         For idx As Integer = 0 To value.Length() - 1

@@ -300,8 +300,8 @@ Public Class ModbusTcp
                                 For j = 0 To valueLen
                                     ' And &HFFFF sends negative values as 16-bit two's complement.
                                     ' For example, -1 becomes 255, 255.
-                                    zBuf(13 + j * 2) = (Val(value(j)) And &HFFFF) \ 256
-                                    zBuf(13 + j * 2 + 1) = Val(value(j)) And &HFF
+                                    zBuf(13 + j * 2) = (value(j) And &HFFFF) \ 256
+                                    zBuf(13 + j * 2 + 1) = value(j) And &HFF
 
 
 
@@ -390,8 +390,8 @@ Public Class ModbusTcp
                             zBuf(11) = (valueLen + 1) Mod 256
                             zBuf(12) = (valueLen + 1) * 2
                             For j = 0 To valueLen
-                                zBuf(13 + j * 2) = (Val(value(j)) And &HFFFF) \ 256
-                                zBuf(13 + j * 2 + 1) = Val(value(j)) And &HFF
+                                zBuf(13 + j * 2) = (value(j) And &HFFFF) \ 256
+                                zBuf(13 + j * 2 + 1) = value(j) And &HFF
 
                             Next
                             rec16OutOK = False
@@ -479,7 +479,7 @@ Public Class ModbusTcp
                 ' Byte 7 is the function code. Exception replies carry the code plus 128 (131,
                 ' 132, 134, 144), so none of them sets its wait flag and the waiting loop runs
                 ' into its timeout.
-                Select Case CType(readBuffer(7), Byte)
+                Select Case readBuffer(7)
 
                     Case 3 To 4
                         ' Byte 8 is the byte count. Values are appended only when it equals two
@@ -545,6 +545,7 @@ Public Class ModbusTcp
                 Return False
             End Try
         End If
+        Return False
     End Function
     ''' <summary>
     ''' Only the socket is closed. The background loop keeps running and will reconnect.

@@ -3,7 +3,6 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 Partial Public Class frmModbus
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Returns True only when the socket reports Connected within about one second, and then the
@@ -16,11 +15,9 @@ Partial Public Class frmModbus
         mIPAddress = mip
 
         Dim ipad As IPAddress
-        Dim ipep As IPEndPoint
 
         Try
             ipad = IPAddress.Parse(mIPAddress)
-            ipep = New IPEndPoint(ipad, mPort)
 
             mTcp = New TcpClient(mIPAddress, mPort)
             Dim mStart As DateTime = Now
@@ -96,8 +93,7 @@ Partial Public Class frmModbus
     End Sub
 
     ''' <summary>
-    ''' Returns False when the socket is not connected, because the function ends without an
-    ''' explicit Return.
+    ''' Returns False when the socket is not connected.
     ''' </summary>
     Private Function SendData(ByVal sendBytes() As Byte, ByVal mStart As Integer, ByVal mLen As Integer) As Boolean
         connectTime = 0
@@ -117,6 +113,7 @@ Partial Public Class frmModbus
             End Try
         Else
             MsgBox("tcp close")
+            Return False
         End If
     End Function
 

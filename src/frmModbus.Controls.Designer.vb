@@ -1,5 +1,4 @@
 Partial Class frmModbus
-    Inherits System.Windows.Forms.Form
 
     Friend WithEvents txtIP1 As System.Windows.Forms.TextBox
     Friend WithEvents btnConnect2 As System.Windows.Forms.Button

@@ -6,7 +6,6 @@ Imports System.IO
 Imports System.Threading
 
 Partial Public Class frmModbus
-    Inherits System.Windows.Forms.Form
 
     Private Const READ_BUFFER_SIZE As Integer = 1000 '读取数据缓冲区的大小
     Public Structure CONF

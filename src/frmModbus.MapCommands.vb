@@ -1,5 +1,4 @@
 Partial Public Class frmModbus
-    Inherits System.Windows.Forms.Form
 
     '与设备的连接Tcp
 

@@ -1,5 +1,4 @@
 Partial Public Class frmModbus
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Each record takes 12 bytes: a 4-byte ID with the lowest byte first, five single bytes, then

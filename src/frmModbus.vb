@@ -1,8 +1,6 @@
 Imports System.Threading.Thread
 Imports System.Net.Sockets
 Imports System.Threading
-Imports EtherCanConfig.ModbusFunction
-Imports EtherCanConfig.ModbusFile
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmModbus
