@@ -505,7 +505,7 @@ Partial Public Class frmModbus
         mstrTemp = ""
 
         Dim sr As System.IO.StreamReader
-        sr = New System.IO.StreamReader(labFileName.Text)
+        sr = New System.IO.StreamReader(mfile)
         mstrTemp = sr.ReadToEnd()
         sr.Close()
 
