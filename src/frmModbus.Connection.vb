@@ -14,10 +14,9 @@ Partial Public Class frmModbus
 
         mIPAddress = mip
 
-        Dim ipad As IPAddress
-
         Try
-            ipad = IPAddress.Parse(mIPAddress)
+            ' A mistyped address throws here and gives False.
+            IPAddress.Parse(mIPAddress)
 
             mTcp = New TcpClient(mIPAddress, mPort)
             Dim mStart As DateTime = Now

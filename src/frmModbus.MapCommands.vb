@@ -173,9 +173,9 @@ Partial Public Class frmModbus
             ' The box holds the rate in hex, as GetIP shows it.
             mbaud = HexToDec(txtCanBaud.Text)
             For l = 0 To 3
-                ' Writes the rate low byte first. \ binds tighter than Mod, so each step is (mbaud \
-                ' 256^l) Mod 256. For 500000 (0007A120 hex) the bytes are 20 A1 07 00, the order GetIP
-                ' reads back.
+                ' Writes the rate low byte first. \ binds tighter than Mod, so each step is
+                ' (mbaud \ 256^l) Mod 256. For 500000 (0007A120 hex) the bytes are 20 A1 07 00,
+                ' the order GetIP reads back.
                 tdata(curpos + 3 + l) = mbaud \ (256 ^ l) Mod 256
             Next
         Catch ex As Exception
